@@ -173,6 +173,7 @@ Public Class ThreadConexion
                     Console.Write("apdu : " & apduRetorno)
 
             End Select
+            If r.responderServer Then logscliente.escribir(nombreConexion & ". " & peticion & " => " & r.payload, False)
         Catch ex As Exception
             actualizarLogsPantalla(nombreConexion & "-General procesarPeticion error. peticion=" & peticion & ", error=" & ex.Message & ex.StackTrace, False)
             r.payload = "reconectar"

@@ -229,6 +229,7 @@ Public Class clUtilidades
                     fichero1.Close()
                 End If
             End If
+            fichero1?.Close() 'si no se ha recortado sigue abierto y bloquea el fichero de logs
         Catch e As Exception
         End Try
         Return True

@@ -368,7 +368,7 @@ Public Class frmPrincipal
         End If
 
         For i As Integer = 0 To dgTarjetas.ColumnCount - 1
-            dgTarjetas.Columns(i).Width = CInt(dgTarjetas.ClientSize.Width * columnRatios(i))
+            dgTarjetas.Columns(i).Width = Math.Max(CInt(dgTarjetas.ClientSize.Width * columnRatios(i)), dgTarjetas.Columns(i).MinimumWidth)
         Next
     End Sub
 

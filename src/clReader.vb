@@ -88,7 +88,7 @@ Public Class clReader
     Private Function leerTarjeta(nombreLector As String) As Lector
         Dim lector As New Lector With {.nombreLector = nombreLector}
         Dim protocolo As UInteger
-        If SCardConnectA(contexto, nombreLector, SCARD_SHARE_SHARED, 3, lector.idLector, protocolo) <> 0 Then Return Nothing
+        If SCardConnectA(contexto, nombreLector, SCARD_SHARE_SHARED, 3, lector.idLector, protocolo) <> 0 Then Return Nothing '3 = T0 o T1
         lector.protocolo = protocolo
         lector.Atr = getATR(lector.idLector)
         enviarComandoAPDU(lector.idLector, lector.protocolo, "00A4020C020002")

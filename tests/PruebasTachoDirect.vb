@@ -1,5 +1,10 @@
 Imports System.Collections.Concurrent
+Imports System.IO
+Imports System.Net
+Imports System.Net.Sockets
 Imports System.Reflection
+Imports System.Text
+Imports System.Threading
 
 ' Los trabajos del programa con el lector de stubs/winscard (WINSCARD_LECTORES) y un servidor que es la propia prueba
 Public Class PruebasTachoDirect

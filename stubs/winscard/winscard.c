@@ -18,6 +18,7 @@ typedef struct { DWORD dwProtocol, cbPciLength; } SCARD_IO_REQUEST;
 
 #define SCARD_S_SUCCESS 0
 #define SCARD_E_INVALID_HANDLE ((LONG)0x80100003)
+#define SCARD_E_NO_MEMORY ((LONG)0x80100006)
 #define SCARD_E_INSUFFICIENT_BUFFER ((LONG)0x80100008)
 #define SCARD_E_UNKNOWN_READER ((LONG)0x80100009)
 #define SCARD_E_NO_SMARTCARD ((LONG)0x8010000C)
@@ -133,7 +134,7 @@ LONG SCardConnectA(SCARDCONTEXT hContext, const char *szReader, DWORD dwShareMod
     if (!l) r = SCARD_E_UNKNOWN_READER;
     else if (!l->tarjeta) r = SCARD_E_NO_SMARTCARD;
     else if (!comunes) r = SCARD_E_PROTO_MISMATCH;
-    else if (libre == MAX_HANDLES) r = SCARD_E_INSUFFICIENT_BUFFER;
+    else if (libre == MAX_HANDLES) r = SCARD_E_NO_MEMORY;
     else {
         Handle *h = &handles[libre];
         memset(h, 0, sizeof *h);
@@ -165,10 +166,8 @@ LONG SCardStatusA(SCARDHANDLE hCard, char *szReaderName, DWORD *pcchReaderLen, D
     LONG r = SCARD_S_SUCCESS;
     if (!h) r = SCARD_E_INVALID_HANDLE;
     else if (!l) r = SCARD_W_REMOVED_CARD;
-    else if ((szReaderName && *pcchReaderLen <= strlen(l->nombre)) || (pbAtr && *pcbAtrLen < l->atrLen))
-        r = SCARD_E_INSUFFICIENT_BUFFER;
+    else if (pbAtr && *pcbAtrLen < l->atrLen) r = SCARD_E_INSUFFICIENT_BUFFER;
     else {
-        if (szReaderName) strcpy(szReaderName, l->nombre);
         if (pbAtr) memcpy(pbAtr, l->atr, l->atrLen);
         *pcchReaderLen = strlen(l->nombre) + 1;
         *pcbAtrLen = l->atrLen;

@@ -207,7 +207,6 @@ Public Class clReader
     Public Sub iniciarProcesoComunicaciones()
         SyncLock bloqueo
             procesoComunicacionServerActivo = True
-            actualizarHashTarjetasHashLectores()
             For Each icc As String In hsListadoTarjetas.Keys.ToList()
                 Dim conexion As clUtilidades.conexionTarjeta = hsListadoTarjetas(icc)
                 If conexion.tarjetaConectadaUSB AndAlso conexion.threadConexionRuptela Is Nothing Then

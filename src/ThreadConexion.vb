@@ -151,7 +151,7 @@ Public Class ThreadConexion
                             clReader.PROTOCOLO_GENERAL = 2
                         End If
                         reader.conectarLector(lec.nombreLector, False)
-                        apdu = reader.requestAPDU(lec.idLector, lec.protocolo, comando)
+                        apdu = If(accion = "apdu", reader.requestAPDU(lec.idLector, lec.protocolo, comando), reader.enviarComandoAPDU(lec.idLector, lec.protocolo, comando))
                         apdu = apdu.Replace("-", "")
                     End If
                     r.payload = "acc=" & "apdu" & "&payload=" & apdu & "&imei=" & imei & "&numeroTarjetaEmpresa=" & lec.CardIcc
@@ -265,12 +265,13 @@ Public Class ThreadConexion
     End Sub
 
     Private Async Function conectarServer(conexionTarjeta As clUtilidades.conexionTarjeta, puerto As Integer) As Task(Of Boolean)
-        Dim estado As Boolean = True
+        Dim estado As Boolean = False
         Dim msg As String = ""
         Dim r As New Respuesta
         Try
             Dim tarjeta = clReader.hsListadoTarjetas(conexionTarjeta.icc)
-            Dim mensajeConexion = "acc=conectar&user=" & conexionTarjeta.user & "&password=" & conexionTarjeta.password & "&numeroTarjetaEmpresa=" & conexionTarjeta.icc
+            Dim mensajeConexion = "acc=conectar&user=" & Uri.EscapeDataString(conexionTarjeta.user) & "&password=" & Uri.EscapeDataString(conexionTarjeta.password) & "&numeroTarjetaEmpresa=" & conexionTarjeta.icc
+            Me.conexionServer?.Dispose()
             Me.conexionServer = New TcpClient(conexionTarjeta.server, puerto)
             Me.conexionServer.SendTimeout = 5000
             Me.conexionServer.Client.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.KeepAlive, True)

@@ -35,7 +35,7 @@ Public Class clUtilidades
             Dim bytesConvertidos As Byte() = New Byte(sbyteArray.Length - 1) {}
 
             For i As Integer = 0 To sbyteArray.Length - 1
-                bytesConvertidos(i) = CByte(sbyteArray(i))
+                bytesConvertidos(i) = CByte(sbyteArray(i) And &HFF)
             Next
 
             byteArray = bytesConvertidos
@@ -117,6 +117,7 @@ Public Class clUtilidades
             If ex.Response IsNot Nothing Then
                 Dim errorResponse As HttpWebResponse = DirectCast(ex.Response, HttpWebResponse)
                 respuesta.resultado &= " . statusCode=" & errorResponse.StatusCode
+                errorResponse.Close()
             End If
         Finally
             peticionHttp = respuesta
@@ -153,6 +154,10 @@ Public Class clUtilidades
                 Dim responseData As [String] = [String].Empty
                 Dim numbytes As Int32 = stream.Read(data2, 0, data2.Length)
                 responseData = Encoding.ASCII.GetString(data2, 0, numbytes)
+                Do While stream.DataAvailable
+                    numbytes = stream.Read(data2, 0, data2.Length)
+                    responseData &= Encoding.ASCII.GetString(data2, 0, numbytes)
+                Loop
 
                 salida.resultadoPeticion = True
                 salida.resultado = responseData

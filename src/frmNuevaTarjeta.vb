@@ -28,10 +28,10 @@ Public Class frmNuevaTarjeta
 
             If TodosLosCamposCompletos(Me) Then
                 parametros = "acc=registrarTarjetaWindows" _
-            & "&user=" & txtUser.Text _
-            & "&password=" & txtPassword.Text _
+            & "&user=" & Uri.EscapeDataString(txtUser.Text) _
+            & "&password=" & Uri.EscapeDataString(txtPassword.Text) _
             & "&numeroTarjetaEmpresa=" & _icc _
-            & "&nombreTarjeta=" & txtNombreTarjeta.Text _
+            & "&nombreTarjeta=" & Uri.EscapeDataString(txtNombreTarjeta.Text) _
             & "&versionWinscard=" & frmPrincipal.versionWinscard
                 Try
                     nuevaTarjeta = clUtilidades.peticionServer(txtServer.Text, 8011, parametros)
@@ -43,7 +43,7 @@ Public Class frmNuevaTarjeta
                 If nuevaTarjeta.resultadoPeticion Then
                     Dim resp() As String
                     resp = nuevaTarjeta.resultado.Split(";")
-                    If nuevaTarjeta.resultado = "" OrElse resp(1) = "" Then
+                    If nuevaTarjeta.resultado = "" OrElse resp.Length < 2 OrElse resp(1) = "" Then
                         actualizarTarjeta = False
                     End If
                     If actualizarTarjeta Then

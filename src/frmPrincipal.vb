@@ -432,7 +432,7 @@ Public Class frmPrincipal
                     magicByte = Convert.ToByte(&H80)
                 End If
                 If magicByte.HasValue Then
-                    Dim new_array(arrayBytes.Length + 1) As Byte
+                    Dim new_array(arrayBytes.Length) As Byte
                     Array.Copy(arrayBytes, new_array, arrayBytes.Length)
                     new_array(arrayBytes.Length) = magicByte.Value
                     arrayBytes = new_array
@@ -441,7 +441,7 @@ Public Class frmPrincipal
             Dim datainBinarytoSend As String = clUtilidades.BytesToHexString(arrayBytes)
 
 
-            logsAPDU.escribir("DESPUES de formateo magico datatosend=" & datatosend, False)
+            logsAPDU.escribir("DESPUES de formateo magico datatosend=" & datainBinarytoSend, False)
         Next
 
 

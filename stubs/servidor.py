@@ -2,14 +2,15 @@
 """Stand-in for the Ruptela (8011) and Teltonika (8012) telematics servers, not the real ones.
 
 Listens on 127.0.0.1, reads the client's frames (4-byte big-endian length, then the UTF-8 text
-"acc=...&...") and answers in plain text. It accepts the one account given on its command line.
-With --comandos it plays the vehicle's side of a download: each line "PORT command" of that file is
-sent in order to each client logged in on that port; after atr and apdu lines it waits for the
-client's answer and prints it with its port."""
+"acc=...&...", its values URL-encoded) and answers in plain text. It accepts the one account given
+on its command line. With --comandos it plays the vehicle's side of a download: each line
+"PORT command" of that file is sent in order to each client logged in on that port; after atr and
+apdu lines it waits for the client's answer and prints it with its port."""
 import argparse
 import socket
 import threading
 import time
+from urllib.parse import parse_qsl
 
 ESPERAN_RESPUESTA = ("atr", "atrTeltonika", "apdu", "apduTeltonika")
 
@@ -31,7 +32,7 @@ def leer_trama(conexion):
 
 
 def campos(texto):
-    return dict(p.split("=", 1) for p in texto.split("&") if "=" in p)
+    return dict(parse_qsl(texto))
 
 
 def atender(conexion, puerto, args, comandos):

@@ -51,7 +51,7 @@ Public Class PruebasTachoDirect
     End Sub
 
     Private Sub registrar(ParamArray iccs() As String)
-        File.WriteAllLines(frmPrincipal.ficheroTarjetas, iccs.Select(Function(icc) icc & ",localhost,empresa,clave,Tarjeta " & icc.Substring(44, 6) & ",Transportes"))
+        File.WriteAllLines(frmPrincipal.ficheroTarjetas, iccs.Select(Function(icc) icc & ",localhost,empresa,cla&ve 1,Tarjeta " & icc.Substring(44, 6) & ",Transportes"))
     End Sub
 
     Private Shared Sub esperar(condicion As Func(Of Boolean))
@@ -112,7 +112,7 @@ Public Class PruebasTachoDirect
         Dim hiloRun As New Thread(AddressOf hilo.run) With {.IsBackground = True}
         hiloRun.Start()
         Dim stream As NetworkStream = aceptar()
-        Assert.StartsWith("acc=conectar&user=empresa&password=clave&numeroTarjetaEmpresa=" & icc & "&", leerTrama(stream))
+        Assert.StartsWith("acc=conectar&user=empresa&password=cla%26ve%201&numeroTarjetaEmpresa=" & icc & "&", leerTrama(stream))
         escribir(stream, "connectok;Conectado")
         esperar(Function() hilo.serverConectado)
         Return stream
@@ -160,25 +160,26 @@ Public Class PruebasTachoDirect
         escucha = New TcpListener(IPAddress.Loopback, 8011)
         escucha.Start()
         Dim peticion As String = ""
+        Dim cliente As String = "Transportes Perez" & New String("."c, 300)
         Dim servidor As Task = Task.Run(Sub()
                                             Dim stream As NetworkStream = aceptar()
                                             peticion = leerTrama(stream)
-                                            Dim respuesta As Byte() = Encoding.UTF8.GetBytes("ok;Camion 1*Transportes Perez")
+                                            Dim respuesta As Byte() = Encoding.UTF8.GetBytes("ok;Camion 1*" & cliente)
                                             stream.Write(respuesta, 0, respuesta.Length)
                                         End Sub)
         Using frm As New frmNuevaTarjeta(ICC_UNO)
             frm.Show()
             frm.txtServer.Text = "localhost"
             frm.txtUser.Text = "empresa"
-            frm.txtPassword.Text = "clave"
+            frm.txtPassword.Text = "cla&ve 1"
             frm.txtNombreTarjeta.Text = "Camion 1"
             frm.botGuardarTarjeta.PerformClick()
         End Using
         Assert.True(servidor.Wait(10000))
-        Assert.StartsWith("acc=registrarTarjetaWindows&user=empresa&password=clave&numeroTarjetaEmpresa=" & ICC_UNO & "&nombreTarjeta=Camion 1", peticion)
+        Assert.StartsWith("acc=registrarTarjetaWindows&user=empresa&password=cla%26ve%201&numeroTarjetaEmpresa=" & ICC_UNO & "&nombreTarjeta=Camion%201&", peticion)
         clReader.cargarFicheroTarjetas()
         Dim conexion As clUtilidades.conexionTarjeta = clReader.hsListadoTarjetas(ICC_UNO)
-        Assert.Equal(("localhost", "empresa", "clave", "Camion 1", "Transportes Perez"), (conexion.server, conexion.user, conexion.password, conexion.nombreTarjeta, conexion.nombreCliente))
+        Assert.Equal(("localhost", "empresa", "cla&ve 1", "Camion 1", cliente), (conexion.server, conexion.user, conexion.password, conexion.nombreTarjeta, conexion.nombreCliente))
 
         escucha.Stop()
         Assert.False(clUtilidades.peticionServer("localhost", 8011, "acc=registrarTarjetaWindows").resultadoPeticion)
@@ -215,7 +216,7 @@ Public Class PruebasTachoDirect
         esperar(Function() mensajesPantalla.Any(Function(m) m.StartsWith("Tarjeta Tarjeta 387805 conectada con servidor")))
         peer.Close()
         Dim stream As NetworkStream = aceptar()
-        Assert.StartsWith("acc=conectar&user=empresa&password=clave", leerTrama(stream))
+        Assert.StartsWith("acc=conectar&user=empresa&password=cla%26ve%201", leerTrama(stream))
     End Sub
 
     <Fact>
@@ -238,6 +239,10 @@ Public Class PruebasTachoDirect
         Assert.Equal(IntPtr.Zero, clReader.hsLectores(ICC_DOS).idLector)
         Assert.Equal("9000", pedir(stream, "apdu;00A4020C020002;356307042441013"))
         Assert.Equal((1, 1), (clReader.PROTOCOLO_GENERAL, clReader.hsLectores(ICC_DOS).protocolo))
+
+        pedir(stream, "atrTeltonika;Teltonika;356307042441099") 'Teltonika repite el comando tal cual
+        pedir(stream, "apduTeltonika;0CB000000997018B8E0494DDC2D9;356307042441099")
+        Assert.EndsWith("Protocolo=1. 0CB000000997018B8E0494DDC2D9=>6A82", File.ReadAllLines(Path.Combine(carpeta, "APDU.txt")).Last())
     End Sub
 
     <Fact>
@@ -264,6 +269,7 @@ Public Class PruebasTachoDirect
         reader.enviarComandoAPDU(lector.idLector, lector.protocolo, "0CB000000997018B8E0494DDC2D9")
         Dim lineas As String() = File.ReadAllLines(Path.Combine(carpeta, "APDU.txt"))
         Dim enviados = lineas.Skip(lineas.Length - 4).Select(Function(l) l.Split(" "c)(3).Split("="c)(0))
+        Assert.Equal(New Byte() {&HFF, &H80, &H7F}, clUtilidades.arraySbyteaByte(New SByte() {-1, -128, 127}))
         Assert.Equal({"0CB000000997018B8E0494DDC2D900", "00880000107B83815A1369A96A000E4F06021706A280", "0CB0000009970102", "0CB000000997018B8E0494DDC2D9"}, enviados)
     End Sub
 

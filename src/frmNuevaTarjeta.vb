@@ -20,8 +20,8 @@ Public Class frmNuevaTarjeta
 
         Dim tarjetaRegistrada As String = ""
         Dim parametros As String = ""
-        Dim user As String = ""
-        Dim pwd As String = ""
+        Dim nombreTarjeta As String = ""
+        Dim nombreCliente As String = ""
         Dim actualizarTarjeta As Boolean = True
 
         Try
@@ -48,12 +48,12 @@ Public Class frmNuevaTarjeta
                     End If
                     If actualizarTarjeta Then
 
-                        Dim usuarioPasswd() As String
-                        usuarioPasswd = resp(1).Split("*")
-                        user = usuarioPasswd(0)
-                        pwd = usuarioPasswd(1)
+                        Dim tarjetaCliente() As String
+                        tarjetaCliente = resp(1).Split("*")
+                        nombreTarjeta = tarjetaCliente(0)
+                        nombreCliente = tarjetaCliente(1)
                         If nuevaTarjeta.resultadoPeticion Then
-                            tarjetaRegistrada = _icc & "," & txtServer.Text & "," & txtUser.Text & "," & txtPassword.Text & "," & user & "," & pwd
+                            tarjetaRegistrada = _icc & "," & txtServer.Text & "," & txtUser.Text & "," & txtPassword.Text & "," & nombreTarjeta & "," & nombreCliente
                         End If
 
                         If File.Exists(frmPrincipal.ficheroTarjetas) AndAlso New FileInfo(frmPrincipal.ficheroTarjetas).Length > 0 Then

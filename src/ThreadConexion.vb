@@ -63,10 +63,8 @@ Public Class ThreadConexion
         Dim r As New Respuesta
         Dim apduRetorno As String = ""
         Try
-            Dim imeiCliente As String
             Dim accion As String
-            Dim lec As New clReader.Lector
-            lec = clReader.hsLectores(conexionTarjeta.icc)
+            Dim lec As clReader.Lector = clReader.hsLectores(conexionTarjeta.icc)
             peticion = peticion.Replace(vbLf, "")
 
             Dim split As String() = peticion.Split(";")
@@ -131,8 +129,6 @@ Public Class ThreadConexion
                     If (lec.idLector = 0) Then 'Esto pasa cuando se reinicia el servidor y reconectan los equipos. cogemos la referencia antigua del lector.
                         reader.conectarLector(lec.nombreLector, False)
                     End If
-                    Dim winscard = frmPrincipal.versionWinscard
-                    Dim index As Integer = InStr(LCase(winscard), "microsoft")
                     Dim apdu As String
                     If (accion = "apdu") Then
                         apdu = reader.requestAPDU(lec.idLector, lec.protocolo, comando)
@@ -267,7 +263,6 @@ Public Class ThreadConexion
     Private Async Function conectarServer(conexionTarjeta As clUtilidades.conexionTarjeta, puerto As Integer) As Task(Of Boolean)
         Dim estado As Boolean = False
         Dim msg As String = ""
-        Dim r As New Respuesta
         Try
             Dim tarjeta = clReader.hsListadoTarjetas(conexionTarjeta.icc)
             Dim mensajeConexion = "acc=conectar&user=" & Uri.EscapeDataString(conexionTarjeta.user) & "&password=" & Uri.EscapeDataString(conexionTarjeta.password) & "&numeroTarjetaEmpresa=" & conexionTarjeta.icc
@@ -343,8 +338,7 @@ Public Class ThreadConexion
             Me.streamServer.Write(arr, 0, arr.Length) 'enviamos al server cad
 
             If (esperarRespuesta) Then 'solo en el caso de que se espere respuesta. Primer intento de conexion.
-                Dim r As New Respuesta
-                r = Await esperarComandoServer(conexionTarjeta.icc)
+                Dim r As Respuesta = Await esperarComandoServer(conexionTarjeta.icc)
                 If (r.acc = "ok") Then
                     msg = r.payload
                     logs.escribir(nombreConexion & "Mensaje recibido del servidor: " & msg, False)

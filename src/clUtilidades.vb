@@ -127,15 +127,13 @@ Public Class clUtilidades
 
 
     Public Shared Function peticionServer(server As String, puerto As Integer, parametros As String) As clUtilidades.strPeticion
-        Dim port As Int32 = puerto
-
         Dim salida As New strPeticion
         salida.resultado = ""
         salida.resultadoPeticion = False
         Try
             ' cliente de socket
 
-            Using client As New TcpClient(server, port)
+            Using client As New TcpClient(server, puerto)
                 client.SendTimeout = 10000
                 client.ReceiveTimeout = 10000
                 Dim data As Byte() = clUtilidades.transformarCadena(parametros)
@@ -182,8 +180,7 @@ Public Class clUtilidades
     Public Shared Function transformarCadena(cadena As String) As Byte()
         Dim resp As Byte() = Nothing
         Try
-            Dim textoParaEnviar = cadena
-            Dim textoParaEnviarBytes As Byte() = Encoding.UTF8.GetBytes(textoParaEnviar)
+            Dim textoParaEnviarBytes As Byte() = Encoding.UTF8.GetBytes(cadena)
             Dim lengthBytes As Byte() = BitConverter.GetBytes(textoParaEnviarBytes.Length)
             If BitConverter.IsLittleEndian Then
                 Array.Reverse(lengthBytes)

@@ -425,11 +425,11 @@ Public Class frmPrincipal
                 ' Apdus que llevan un extra al final por ejemplo:
                 '00B00000090C, 'Read Binary
                 If arrayBytes(0) = &HC AndAlso arrayBytes(1) = &HB0 AndAlso arrayBytes.Length = 14 Then
-                    magicByte = Convert.ToByte(&H0)
+                    magicByte = &H0
                 ElseIf arrayBytes(0) = &HC AndAlso arrayBytes(1) = &HD2 AndAlso (arrayBytes.Length = 59 OrElse arrayBytes.Length = 15) Then
-                    magicByte = Convert.ToByte(&H0)
+                    magicByte = &H0
                 ElseIf arrayBytes(0) = &H0 AndAlso arrayBytes(1) = &H88 AndAlso arrayBytes.Length = 21 Then
-                    magicByte = Convert.ToByte(&H80)
+                    magicByte = &H80
                 End If
                 If magicByte.HasValue Then
                     Dim new_array(arrayBytes.Length) As Byte
@@ -445,12 +445,8 @@ Public Class frmPrincipal
         Next
 
 
-        Dim hsLectores As New Dictionary(Of String, clReader.Lector)
-
-        hsLectores = clReader.hsLectores
         Dim objReader As New clReader()
-        Dim lector As New clReader.Lector
-        lector = hsLectores("000004541E0721043865395F303620202038455300563878059000")
+        Dim lector As clReader.Lector = clReader.hsLectores("000004541E0721043865395F303620202038455300563878059000")
         objReader.getATR(lector.idLector)
 
 

@@ -275,8 +275,8 @@ Public Class ThreadConexion
             msg = Await enviarServer(mensajeConexion, True) 'Primer intento de conexion. Solo se reintenta con reconnect.
 
             If (msg <> "") Then 'Conectamos con el server
-                Dim j As Respuesta = Me.procesarPeticion(msg, conexionTarjeta.icc)
-                If (j.acc = "connectok") Then
+                Dim respuestaConexion As Respuesta = Me.procesarPeticion(msg, conexionTarjeta.icc)
+                If (respuestaConexion.acc = "connectok") Then
                     estado = True
                     actualizarLogsPantalla("Tarjeta " & conexionTarjeta.nombreTarjeta & " conectada con servidor " & Me.nombreConexion & " en " & conexionTarjeta.server, True)
                 End If

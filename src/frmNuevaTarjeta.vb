@@ -37,7 +37,7 @@ Public Class frmNuevaTarjeta
                     nuevaTarjeta = clUtilidades.peticionServer(txtServer.Text, 8011, parametros)
                 Catch ex As Exception
                     logs.escribir("Error en nueva tarjeta en peticion para registrarla. ", False)
-                    nuevaTarjeta.resultado = False
+                    nuevaTarjeta.resultadoPeticion = False
                     nuevaTarjeta.resultado = ""
                 End Try
                 If nuevaTarjeta.resultadoPeticion Then
